@@ -1,0 +1,23 @@
+Public Class ConnectionStringBuilderTests
+  Private ReadOnly _builder As New ConnectionStringBuilder("srv01", "Docs")
+
+  <Fact>
+  Public Sub TrustedConnectionUsesWindowsLoginAndIsUnopened()
+    Const expected As String = "Data Source=srv01;Initial Catalog=Docs;Integrated Security=SSPI;"
+    Assert.Equal(expected, _builder.GetTrustedConnectionString())
+    Using con = _builder.GetTrustedConnection()
+      Assert.Equal(expected, con.ConnectionString)
+      Assert.Equal(ConnectionState.Closed, con.State)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub StandardConnectionCarriesUserAndPasswordAndIsUnopened()
+    Const expected As String = "Data Source=srv01;Initial Catalog=Docs;User Id=scanner;Password=s3cret;"
+    Assert.Equal(expected, _builder.GetStandardConnectionString("scanner", "s3cret"))
+    Using con = _builder.GetStandardConnection("scanner", "s3cret")
+      Assert.Equal(expected, con.ConnectionString)
+      Assert.Equal(ConnectionState.Closed, con.State)
+    End Using
+  End Sub
+End Class
