@@ -63,7 +63,7 @@ Friend Class TIFFUtil
       w = CDec(loc(0))
       h = CDec(loc(1))
 
-      ' The green fill sums to 383 in the bitonal test, below 500, so redactions come out black.
+      ' The green fill sums to 128 in the bitonal test, below 500, so redactions come out black.
       g.FillRectangle(Drawing.Brushes.Green, CType(l, Single), CType(t, Single), CType(w, Single), CType(h, Single))
     Next
 
@@ -75,8 +75,8 @@ Friend Class TIFFUtil
   End Function
 
   ''' <summary>
-  ''' Disposes src. A pixel turns white only if bytes 1 to 3 of its 4 bytes sum above 500; opaque
-  ''' white sums to 765.
+  ''' Disposes src. A pixel turns white only if its red, green and blue (bytes 2, 1 and 0 of its 4
+  ''' B, G, R, A bytes) sum above 500; white sums to 765.
   ''' </summary>
   Private Function ConvertToBitonal(ByVal src As Bitmap) As Bitmap
     Dim ret As Bitmap
@@ -123,9 +123,9 @@ Friend Class TIFFUtil
       k = 128
 
       For i As Integer = 0 To (ret.Width - 1)
-        red = srcValues(iSrc + 1)
-        green = srcValues(iSrc + 2)
-        blue = srcValues(iSrc + 3)
+        blue = srcValues(iSrc)
+        green = srcValues(iSrc + 1)
+        red = srcValues(iSrc + 2)
         sum = CInt(red + green + blue)
 
         If sum > cutOff Then
