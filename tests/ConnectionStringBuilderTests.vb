@@ -20,4 +20,12 @@ Public Class ConnectionStringBuilderTests
       Assert.Equal(ConnectionState.Closed, con.State)
     End Using
   End Sub
+
+  <Fact>
+  Public Sub StandardConnectionOpensAgainstTheServer()
+    Using db As New TestDatabase, con = db.Builder.GetStandardConnection("scanner", "s3cret")
+      con.Open()
+      Assert.Equal(ConnectionState.Open, con.State)
+    End Using
+  End Sub
 End Class
