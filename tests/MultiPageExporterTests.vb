@@ -1,6 +1,7 @@
 Public Class MultiPageExporterTests
-  Private Shared Function Export(ByVal connectionString As String, ByVal output As String, Optional ByVal includePrivate As Boolean = False) As MultiPageExporter.ExportResults
-    Return New MultiPageExporter(connectionString).ExportMultiPageImage(1, output, includePrivate, False)
+  ''' <summary>Exports document 1 to Folder/out.tif through a standard connection to db.</summary>
+  Private Shared Function Export(ByVal db As TestDatabase, Optional ByVal includePrivate As Boolean = False) As MultiPageExporter.ExportResults
+    Return New MultiPageExporter(db.Builder.GetStandardConnectionString("scanner", "s3cret")).ExportMultiPageImage(1, Path.Combine(db.Folder, "out.tif"), includePrivate, False)
   End Function
 
   ''' <summary>A database whose resource folder is Folder/res, with document 1 listing the given pages
@@ -34,11 +35,11 @@ Public Class MultiPageExporterTests
       Dim recorder As New Recorder
       Trace.Listeners.Add(recorder)
       Try
-        Dim result = Export(db.Builder.GetStandardConnectionString("scanner", "s3cret"), output)
+        Dim result = Export(db)
         Assert.Equal({page("public.tif")}, recorder.Lines)
         Assert.Equal(MultiPageExporter.ExportStatus.Success, result.status)
         recorder.Lines.Clear()
-        result = Export(db.Builder.GetStandardConnectionString("scanner", "s3cret"), output, True)
+        result = Export(db, True)
         Assert.Equal({page("public.tif"), page("private.tif"), page("untyped.tif")}, recorder.Lines)
         Assert.Equal(MultiPageExporter.ExportStatus.Success, result.status)
       Finally
@@ -53,7 +54,7 @@ Public Class MultiPageExporterTests
     Using db = Documents("page1.jpg")
       WritePage(db.Folder & "/res\Images\doc1\page1.jpg")
       Dim output As String = Path.Combine(db.Folder, "out.tif")
-      Dim result = Export(db.Builder.GetStandardConnectionString("scanner", "s3cret"), output)
+      Dim result = Export(db)
       ' libgdiplus (Mono) has no Image.SaveAdd: the first page is written, then the final Flush fails.
       If Type.GetType("Mono.Runtime") Is Nothing Then
         Assert.Equal(MultiPageExporter.ExportStatus.Success, result.status)
@@ -71,7 +72,7 @@ Public Class MultiPageExporterTests
   Public Sub APageFileThatIsNotAnImageIsAFileFailure()
     Using db = Documents("page1.jpg")
       File.WriteAllText(db.Folder & "/res\Images\doc1\page1.jpg", "not an image")
-      Dim result = Export(db.Builder.GetStandardConnectionString("scanner", "s3cret"), Path.Combine(db.Folder, "out.tif"))
+      Dim result = Export(db)
       Assert.Equal(MultiPageExporter.ExportStatus.FileFailure, result.status)
     End Using
   End Sub
@@ -79,7 +80,7 @@ Public Class MultiPageExporterTests
   <Fact>
   Public Sub WithoutAResourcePathTheExportFailsGenerally()
     Using db As New TestDatabase
-      Dim result = Export(db.Builder.GetStandardConnectionString("scanner", "s3cret"), Path.Combine(db.Folder, "out.tif"))
+      Dim result = Export(db)
       Assert.Equal(MultiPageExporter.ExportStatus.GeneralFailure, result.status)
       Assert.NotEmpty(result.exceptionMessage)
     End Using
@@ -91,7 +92,8 @@ Public Class MultiPageExporterTests
     probe.Start()
     Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
     probe.Stop()
-    Dim result = Export(New ConnectionStringBuilder("127.0.0.1," & port, "Docs").GetStandardConnectionString("scanner", "s3cret") & "Connect Timeout=2;", Path.Combine(Path.GetTempPath(), "unused.tif"))
+    Dim connectionString As String = New ConnectionStringBuilder("127.0.0.1," & port, "Docs").GetStandardConnectionString("scanner", "s3cret") & "Connect Timeout=2;"
+    Dim result = New MultiPageExporter(connectionString).ExportMultiPageImage(1, Path.Combine(Path.GetTempPath(), "unused.tif"), False, False)
     Assert.Equal(MultiPageExporter.ExportStatus.GeneralFailure, result.status)
     Assert.NotEmpty(result.exceptionMessage)
   End Sub
