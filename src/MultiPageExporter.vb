@@ -73,6 +73,7 @@ Public Class MultiPageExporter
                     ep.Param(1) = New Imaging.EncoderParameter(encoder, CInt(System.Drawing.Imaging.EncoderValue.FrameDimensionPage))
                   Else
                     bmp.SaveAdd(b, ep)
+                    b.Dispose()
                   End If
                 End If
               Loop

@@ -41,11 +41,12 @@ Friend Class TIFFUtil
     Dim n As XmlNode
 
     ' Graphics cannot draw on indexed formats, so the page is first copied to 32bpp PArgb at the
-    ' same resolution.
+    ' same resolution, and the loaded page is then disposed.
     b = New Bitmap(bmp.Width, bmp.Height, Drawing.Imaging.PixelFormat.Format32bppPArgb)
     b.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
     g = Drawing.Graphics.FromImage(b)
     g.DrawImageUnscaled(bmp, 0, 0)
+    bmp.Dispose()
 
     xmpData = System.Text.Encoding.Default.GetString(xmp)
     doc.LoadXml(xmpData)

@@ -22,6 +22,13 @@ Public Class ConnectionStringBuilderTests
   End Sub
 
   <Fact>
+  Public Sub AValueWithASeparatorStaysOneValue()
+    Dim parsed As New SqlClient.SqlConnectionStringBuilder(_builder.GetStandardConnectionString("scanner", "s3;Initial Catalog=Other"))
+    Assert.Equal("s3;Initial Catalog=Other", parsed.Password)
+    Assert.Equal("Docs", parsed.InitialCatalog)
+  End Sub
+
+  <Fact>
   Public Sub StandardConnectionOpensAgainstTheServer()
     Using db As New TestDatabase, con = db.Builder.GetStandardConnection("scanner", "s3cret")
       con.Open()
