@@ -34,7 +34,7 @@ Friend Class TIFFUtil
     Dim l, h, w As Decimal
     Dim t As Decimal
     Dim g As Drawing.Graphics
-    Dim loc() As String
+    Dim pair() As String
     Dim s As String
     Dim xmpData As String
     Dim nl As XmlNodeList
@@ -56,13 +56,13 @@ Friend Class TIFFUtil
       ' Location is "left,top" and Size is "width,height", parsed by CDec; e.g. "10,20" and
       ' "100,50" fill x 10-110, y 20-70.
       s = n.SelectSingleNode("Data/Location").InnerText
-      loc = s.Split(",")
-      l = CDec(loc(0))
-      t = CDec(loc(1))
+      pair = s.Split(",")
+      l = CDec(pair(0))
+      t = CDec(pair(1))
       s = n.SelectSingleNode("Data/Size").InnerText
-      loc = s.Split(",")
-      w = CDec(loc(0))
-      h = CDec(loc(1))
+      pair = s.Split(",")
+      w = CDec(pair(0))
+      h = CDec(pair(1))
 
       ' The green fill sums to 128 in the bitonal test, below 500, so redactions come out black.
       g.FillRectangle(Drawing.Brushes.Green, CType(l, Single), CType(t, Single), CType(w, Single), CType(h, Single))
@@ -127,7 +127,7 @@ Friend Class TIFFUtil
         blue = srcValues(iSrc)
         green = srcValues(iSrc + 1)
         red = srcValues(iSrc + 2)
-        sum = CInt(red + green + blue)
+        sum = red + green + blue
 
         If sum > cutOff Then
           b = b + CByte(k)
